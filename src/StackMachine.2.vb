@@ -80,7 +80,7 @@ Partial Public Class StackMachine
     End Class
 
     Private NotInheritable Class ShortValue2
-        Inherits ValueBase
+        Inherits StackValue
 
         Private _storedUInt16 As UShort
 
@@ -137,6 +137,180 @@ Partial Public Class StackMachine
 
         Public Overrides Function AsUInt16() As UShort
             Return _storedUInt16
+        End Function
+    End Class
+
+    Private MustInherit Class StackValue
+        Public MustOverride Function GetValue() As Object
+
+        Public MustOverride Sub SetValue(value As Object)
+
+        Public MustOverride Function ToStackType() As StackValue
+
+        Public MustOverride Function AsInt64() As Long
+
+        Public Overridable Function AsByte() As Byte
+            Return CByte(AsInt64() And &HFFL)
+        End Function
+
+        Public Overridable Function ToSByte() As SByte
+            Return CSByte((CInt(AsInt64() And &HFFL) Xor &H80) - &H80)
+        End Function
+
+        Public Overridable Function ToInt16() As Short
+            Return CShort((CInt(AsInt64() And &HFFFFL) Xor &H8000) - &H8000)
+        End Function
+
+        Public Overridable Function AsUInt16() As UShort
+            Return CUShort(AsInt64() And &HFFFFL)
+        End Function
+
+        Public Overridable Function AsInt32() As Integer
+            Return CInt(((AsInt64() And &HFFFFFFFFL) Xor &H80000000L) - &H80000000L)
+        End Function
+
+        Public Overridable Function AsUInt32() As UInteger
+            Return CUInt(AsInt64() And &HFFFFFFFFL)
+        End Function
+
+        Public Overridable Function AsUInt64() As ULong
+            Return BitConverter.ToUInt64(BitConverter.GetBytes(AsInt64()), 0)
+        End Function
+
+        Public Overridable Function AsChar() As Char
+            Return ChrW(AsUInt16())
+        End Function
+
+        ''' <summary>
+        ''' Makes a value of the target type and sets it from this one through its own SetValue.
+        ''' </summary>
+        Public Overridable Function CreateAccessor(targetType As Type) As StackValue
+            Dim result As StackValue
+            If targetType Is GetType(ULong) Then
+                result = New UInt64Accessor()
+            ElseIf targetType Is GetType(UShort) Then
+                result = New ShortValue2()
+            ElseIf targetType Is GetType(Long) Then
+                result = New LongValue(0)
+            ElseIf targetType Is GetType(Integer) Then
+                result = New IntValue(0)
+            ElseIf targetType Is GetType(Single) Then
+                result = New FloatValue(0)
+            ElseIf targetType Is GetType(Double) Then
+                result = New DoubleValue(0)
+            Else
+                Throw New NotSupportedException()
+            End If
+            result.SetValue(Me)
+            Return result
+        End Function
+    End Class
+
+    Private NotInheritable Class LongValue
+        Inherits StackValue
+
+        Private _storedInt64 As Long
+
+        Public Sub New(value As Long)
+            _storedInt64 = value
+        End Sub
+
+        Public Overrides Function GetValue() As Object
+            Return _storedInt64
+        End Function
+
+        Public Overrides Sub SetValue(value As Object)
+            Dim other As StackValue = TryCast(value, StackValue)
+            _storedInt64 = If(other IsNot Nothing, other.AsInt64(), Convert.ToInt64(value))
+        End Sub
+
+        Public Overrides Function ToStackType() As StackValue
+            Return Me
+        End Function
+
+        Public Overrides Function AsInt64() As Long
+            Return _storedInt64
+        End Function
+    End Class
+
+    Private NotInheritable Class IntValue
+        Inherits StackValue
+
+        Private _storedInt32 As Integer
+
+        Public Sub New(value As Integer)
+            _storedInt32 = value
+        End Sub
+
+        Public Overrides Function GetValue() As Object
+            Return _storedInt32
+        End Function
+
+        Public Overrides Sub SetValue(value As Object)
+            Dim other As StackValue = TryCast(value, StackValue)
+            _storedInt32 = If(other IsNot Nothing, other.AsInt32(), Convert.ToInt32(value))
+        End Sub
+
+        Public Overrides Function ToStackType() As StackValue
+            Return Me
+        End Function
+
+        Public Overrides Function AsInt64() As Long
+            Return _storedInt32
+        End Function
+    End Class
+
+    Private NotInheritable Class FloatValue
+        Inherits StackValue
+
+        Private _storedSingle As Single
+
+        Public Sub New(value As Single)
+            _storedSingle = value
+        End Sub
+
+        Public Overrides Function GetValue() As Object
+            Return _storedSingle
+        End Function
+
+        Public Overrides Sub SetValue(value As Object)
+            Dim other As StackValue = TryCast(value, StackValue)
+            _storedSingle = Convert.ToSingle(If(other IsNot Nothing, other.GetValue(), value))
+        End Sub
+
+        Public Overrides Function ToStackType() As StackValue
+            Return New DoubleValue(_storedSingle)
+        End Function
+
+        Public Overrides Function AsInt64() As Long
+            Return CLng(Math.Truncate(_storedSingle))
+        End Function
+    End Class
+
+    Private NotInheritable Class DoubleValue
+        Inherits StackValue
+
+        Private _storedDouble As Double
+
+        Public Sub New(value As Double)
+            _storedDouble = value
+        End Sub
+
+        Public Overrides Function GetValue() As Object
+            Return _storedDouble
+        End Function
+
+        Public Overrides Sub SetValue(value As Object)
+            Dim other As StackValue = TryCast(value, StackValue)
+            _storedDouble = Convert.ToDouble(If(other IsNot Nothing, other.GetValue(), value))
+        End Sub
+
+        Public Overrides Function ToStackType() As StackValue
+            Return Me
+        End Function
+
+        Public Overrides Function AsInt64() As Long
+            Return CLng(Math.Truncate(_storedDouble))
         End Function
     End Class
 

@@ -1,0 +1,88 @@
+Partial Public Class StackMachine
+
+    Public Class Tests
+
+        <Fact>
+        Public Sub UInt64SlotConvertsLoadsAndStoresBack()
+            Dim slot As New UInt64Accessor()
+            slot.SetValue(ULong.MaxValue)
+            Assert.Equal(CByte(&HFF), slot.AsByte())
+            Assert.Equal(CUShort(&HFFFF), slot.AsUInt16())
+            Assert.Equal(UInteger.MaxValue, slot.AsUInt32())
+            Assert.Equal(ULong.MaxValue, slot.AsUInt64())
+            Assert.Equal(-1L, slot.AsInt64())
+
+            Dim loaded As StackValue = slot.ToStackType()
+            Assert.IsType(Of LongValue)(loaded)
+            Assert.Equal(-1L, loaded.GetValue())
+
+            Dim stored As New UInt64Accessor()
+            stored.SetValue(loaded)
+            Assert.Equal(ULong.MaxValue, stored.GetValue())
+
+            Assert.Equal(1.8446744073709552E+19, slot.CreateAccessor(GetType(Double)).GetValue())
+            Assert.Equal(-1L, slot.CreateAccessor(GetType(Long)).GetValue())
+        End Sub
+
+        <Fact>
+        Public Sub UInt16SlotConvertsLoadsAndStoresBack()
+            Dim slot As New ShortValue2()
+            slot.SetValue(&HFFFF)
+            Assert.Equal(CShort(-1), slot.ToInt16())
+            Assert.Equal(ChrW(&HFFFF), slot.AsChar())
+
+            Dim loaded As StackValue = slot.ToStackType()
+            Assert.IsType(Of IntValue)(loaded)
+            Assert.Equal(65535, loaded.GetValue())
+
+            Dim stored As New ShortValue2()
+            stored.SetValue(New IntValue(&H12345))
+            Assert.Equal(CUShort(&H2345), stored.GetValue())
+
+            Assert.Equal(65535.0F, slot.CreateAccessor(GetType(Single)).GetValue())
+            Assert.Equal(65535UL, slot.CreateAccessor(GetType(ULong)).GetValue())
+        End Sub
+
+        <Fact>
+        Public Sub ReadsAtEachWidthSignExtendTheLowBits()
+            Dim wide As New UInt64Accessor()
+            wide.SetValue(&H123456789ABCDEFUL)
+            Dim narrow As New ShortValue2()
+            narrow.SetValue(&HCDEF)
+            For Each slot As StackValue In {wide, narrow}
+                Assert.Equal(CByte(&HEF), slot.AsByte())
+                Assert.Equal(CSByte(-17), slot.ToSByte())
+                Assert.Equal(CShort(-12817), slot.ToInt16())
+            Next
+            Assert.Equal(&H89ABCDEFUI, wide.AsUInt32())
+            Assert.Equal(-1985229329, wide.AsInt32())
+            Assert.Equal(&HCDEF, narrow.AsInt32())
+
+            ' The stack form reads through StackValue's own conversions.
+            Dim stack As StackValue = wide.ToStackType()
+            Assert.Equal(CSByte(-17), stack.ToSByte())
+            Assert.Equal(CShort(-12817), stack.ToInt16())
+            Assert.Equal(-1985229329, stack.AsInt32())
+            Assert.Equal(ChrW(&HCDEF), stack.AsChar())
+        End Sub
+
+        <Fact>
+        Public Sub FloatTargetsTakeTheNumberWhereLongTakesTheBits()
+            Dim slot As New UInt64Accessor()
+            slot.SetValue(&H8000000000000000UL)
+            Assert.Equal(9.2233720368547758E+18, slot.CreateAccessor(GetType(Double)).GetValue())
+            Assert.Equal(9.223372E+18F, slot.CreateAccessor(GetType(Single)).GetValue())
+            Assert.Equal(Long.MinValue, slot.CreateAccessor(GetType(Long)).GetValue())
+            Assert.Equal(0, slot.CreateAccessor(GetType(Integer)).GetValue())
+        End Sub
+
+        <Fact>
+        Public Sub ValuesThatDoNotFitThrow()
+            Assert.Throws(Of OverflowException)(Sub() Call New UInt64Accessor().SetValue(-5))
+            Assert.Throws(Of OverflowException)(Sub() Call New ShortValue2().SetValue(70000))
+            Assert.Throws(Of NotSupportedException)(Sub() Call New UInt64Accessor().CreateAccessor(GetType(String)))
+        End Sub
+
+    End Class
+
+End Class
