@@ -4,8 +4,12 @@ Partial Public Class StackMachine
         Private _count As Integer
         Private _items As T()
 
+        Public Sub New()
+            _items = New T() {}
+        End Sub
+
         Public Sub Insert(index As Integer, item As T)
-            If index > _items.Length Then
+            If index > _count Then
                 Throw New IndexOutOfRangeException()
             End If
             If _items.Length = _count Then

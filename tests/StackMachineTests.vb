@@ -83,6 +83,42 @@ Partial Public Class StackMachine
             Assert.Throws(Of NotSupportedException)(Sub() Call New UInt64Accessor().CreateAccessor(GetType(String)))
         End Sub
 
+        <Fact>
+        Public Sub ListGrowsInsertsFindsAndPops()
+            Dim list As New GenericList(Of String)()
+            For Each item As String In {"a", "b", "c", "d", "e"}
+                list.Add(item)
+            Next
+            list.Insert(1, "x")
+            list.Insert(list.GetCount(), "z")
+            Assert.Equal(7, list.GetCount())
+            Assert.Equal({"a", "x", "b", "c", "d", "e", "z"}, Enumerable.Range(0, 7).Select(Function(i) list(i)))
+            Assert.Equal(2, list.IndexOf("b"))
+            Assert.Equal(-1, list.IndexOf("q"))
+            list(0) = "A"
+            Assert.Equal("A", list(0))
+            Assert.Equal("z", list.Peek())
+            Assert.Equal("z", list.Pop())
+            Assert.Equal("e", list.Peek())
+            Assert.Equal(6, list.GetCount())
+            list.Clear()
+            Assert.Equal(0, list.GetCount())
+            Assert.Equal(-1, list.IndexOf("A"))
+        End Sub
+
+        <Fact>
+        Public Sub ListRejectsIndexesOutsideTheCount()
+            Dim list As New GenericList(Of String)()
+            Assert.Throws(Of IndexOutOfRangeException)(Function() list.Pop())
+            Assert.Throws(Of IndexOutOfRangeException)(Function() list.Peek())
+            list.Add("a")
+            Assert.Throws(Of IndexOutOfRangeException)(Function() list(1))
+            Assert.Throws(Of IndexOutOfRangeException)(Sub() list(1) = "b")
+            ' Capacity is 4 here, so only the count bounds the insert.
+            Assert.Throws(Of IndexOutOfRangeException)(Sub() list.Insert(3, "y"))
+            Assert.Equal(1, list.GetCount())
+        End Sub
+
     End Class
 
 End Class
