@@ -221,7 +221,11 @@ Partial Public Class StackMachine
 
         Public Overrides Sub SetValue(value As Object)
             Dim other As StackValue = TryCast(value, StackValue)
-            _storedInt64 = If(other IsNot Nothing, other.AsInt64(), Convert.ToInt64(value))
+            If other IsNot Nothing Then
+                _storedInt64 = other.AsInt64()
+                Return
+            End If
+            _storedInt64 = Convert.ToInt64(value)
         End Sub
 
         Public Overrides Function ToStackType() As StackValue
@@ -248,7 +252,11 @@ Partial Public Class StackMachine
 
         Public Overrides Sub SetValue(value As Object)
             Dim other As StackValue = TryCast(value, StackValue)
-            _storedInt32 = If(other IsNot Nothing, other.AsInt32(), Convert.ToInt32(value))
+            If other IsNot Nothing Then
+                _storedInt32 = other.AsInt32()
+                Return
+            End If
+            _storedInt32 = Convert.ToInt32(value)
         End Sub
 
         Public Overrides Function ToStackType() As StackValue
@@ -275,7 +283,11 @@ Partial Public Class StackMachine
 
         Public Overrides Sub SetValue(value As Object)
             Dim other As StackValue = TryCast(value, StackValue)
-            _storedSingle = Convert.ToSingle(If(other IsNot Nothing, other.GetValue(), value))
+            If other IsNot Nothing Then
+                _storedSingle = Convert.ToSingle(other.GetValue())
+                Return
+            End If
+            _storedSingle = Convert.ToSingle(value)
         End Sub
 
         Public Overrides Function ToStackType() As StackValue
@@ -302,7 +314,11 @@ Partial Public Class StackMachine
 
         Public Overrides Sub SetValue(value As Object)
             Dim other As StackValue = TryCast(value, StackValue)
-            _storedDouble = Convert.ToDouble(If(other IsNot Nothing, other.GetValue(), value))
+            If other IsNot Nothing Then
+                _storedDouble = Convert.ToDouble(other.GetValue())
+                Return
+            End If
+            _storedDouble = Convert.ToDouble(value)
         End Sub
 
         Public Overrides Function ToStackType() As StackValue
