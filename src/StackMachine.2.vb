@@ -79,7 +79,7 @@ Partial Public Class StackMachine
         End Function
     End Class
 
-    Private NotInheritable Class ShortValue2
+    Private NotInheritable Class UInt16Accessor
         Inherits StackValue
 
         Private _storedUInt16 As UShort
@@ -189,7 +189,7 @@ Partial Public Class StackMachine
             If targetType Is GetType(ULong) Then
                 result = New UInt64Accessor()
             ElseIf targetType Is GetType(UShort) Then
-                result = New ShortValue2()
+                result = New UInt16Accessor()
             ElseIf targetType Is GetType(Long) Then
                 result = New LongValue(0)
             ElseIf targetType Is GetType(Integer) Then

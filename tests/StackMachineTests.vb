@@ -21,7 +21,7 @@ Partial Public Class StackMachine
 
         <Fact>
         Public Sub UInt16SlotConvertsLoadsAndStoresBack()
-            Dim slot As New ShortValue2()
+            Dim slot As New UInt16Accessor()
             slot.SetValue(&HFFFF)
             Assert.Equal(ChrW(&HFFFF), slot.AsChar())
 
@@ -29,7 +29,7 @@ Partial Public Class StackMachine
             Assert.IsType(Of IntValue)(loaded)
             Assert.Equal(65535, loaded.GetValue())
 
-            Dim stored As New ShortValue2()
+            Dim stored As New UInt16Accessor()
             stored.SetValue(New IntValue(&H12345))
             Assert.Equal(CUShort(&H2345), stored.GetValue())
 
@@ -41,7 +41,7 @@ Partial Public Class StackMachine
         Public Sub ReadsAtEachWidthSignExtendTheLowBits()
             Dim wide As New UInt64Accessor()
             wide.SetValue(&H123456789ABCDEFUL)
-            Dim narrow As New ShortValue2()
+            Dim narrow As New UInt16Accessor()
             narrow.SetValue(&HCDEF)
             For Each slot As StackValue In {wide, narrow}
                 Assert.Equal(CByte(&HEF), slot.AsByte())
@@ -73,7 +73,7 @@ Partial Public Class StackMachine
         <Fact>
         Public Sub ValuesThatDoNotFitThrow()
             Assert.Throws(Of OverflowException)(Sub() Call New UInt64Accessor().SetValue(-5))
-            Assert.Throws(Of OverflowException)(Sub() Call New ShortValue2().SetValue(70000))
+            Assert.Throws(Of OverflowException)(Sub() Call New UInt16Accessor().SetValue(70000))
             Assert.Throws(Of NotSupportedException)(Sub() Call New UInt64Accessor().CreateAccessor(GetType(String)))
         End Sub
 
