@@ -48,7 +48,7 @@ Partial Public Class StackMachine
             If targetType Is GetType(Single) Then
                 ' The float targets take the numeric value rather than the bit pattern, so large
                 ' values lose precision.
-                Return New FloatValue(CSng(_storedUInt64))
+                Return New FloatValue(_storedUInt64)
             End If
             If targetType Is GetType(Double) Then
                 Return New DoubleValue(_storedUInt64)
@@ -97,7 +97,7 @@ Partial Public Class StackMachine
         End Function
 
         Public Overrides Function ToSByte() As SByte
-            Return CSByte((CInt(_storedUInt16 And &HFFUS) Xor &H80) - &H80)
+            Return CSByte(((_storedUInt16 And &HFFUS) Xor &H80) - &H80)
         End Function
 
         Public Overrides Function AsUInt64() As ULong
@@ -110,7 +110,7 @@ Partial Public Class StackMachine
 
         Public Overrides Function ToInt16() As Short
             ' Sign-extends the stored bits, so 0xFFFF becomes -1.
-            Return CShort((CInt(_storedUInt16) Xor &H8000) - &H8000)
+            Return CShort((_storedUInt16 Xor &H8000) - &H8000)
         End Function
 
         Public Overrides Function GetValue() As Object
@@ -154,11 +154,11 @@ Partial Public Class StackMachine
         End Function
 
         Public Overridable Function ToSByte() As SByte
-            Return CSByte((CInt(AsInt64() And &HFFL) Xor &H80) - &H80)
+            Return CSByte(((AsInt64() And &HFFL) Xor &H80) - &H80)
         End Function
 
         Public Overridable Function ToInt16() As Short
-            Return CShort((CInt(AsInt64() And &HFFFFL) Xor &H8000) - &H8000)
+            Return CShort(((AsInt64() And &HFFFFL) Xor &H8000) - &H8000)
         End Function
 
         Public Overridable Function AsUInt16() As UShort
