@@ -73,9 +73,8 @@ Partial Public Class StackMachine
             If _count = 0 Then
                 Throw New IndexOutOfRangeException()
             End If
-            Dim index As Integer = _count - 1
-            Dim item As T = _items(index)
-            _count = index
+            _count -= 1
+            Dim item As T = _items(_count)
             ' Resets the freed slot so the list stops referencing the popped item.
             _items(_count) = Nothing
             Return item
